@@ -82,8 +82,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub SecondLaunchBeforeRebootRunsNothing()
-        Directory.CreateDirectory(MainApp.dataDir)
-        File.WriteAllText(sMarker, "AppRunStatus=YES")
+        ArrangeAfterReboot()
         RunOnceKey(True).SetValue("wave_infra_clean_temp_run", "scheduled")
         MainApp.Main(New String() {"-sd"})
         Assert.False(File.Exists(sJournal))
