@@ -15,13 +15,6 @@ Public Class MainApp
 
     <STAThread()> _
     Public Shared Sub Main(ByVal args As String())
-        Dim sLine3 As String = "No argumemnt on command line"
-        Dim sLine4 = "End of program"
-        Dim sLine5, sLine6, sLine7
-        Dim sLine8 = "Silent run mode selected"
-        sLine6 = "Remove data mode selected"
-        sLine7 = "Remove wave mode selected"
-        sLine5 = "Remove infra_clean utility mode selected"
         ' Flags are appended to the leading "x" to rebuild the argument for the relaunch, e.g.
         ' "-sd" becomes " xSD". The string is never empty, so the leading space below is always
         ' added.
@@ -38,29 +31,29 @@ Public Class MainApp
             If InStr(UCase(args(0)), "S") Then
                 silentRun = 1
                 sExecuteAgainArg &= "S"
-                routines_installer.LogIt(sLine8)
+                routines_installer.LogIt("Silent run mode selected")
             End If
             If InStr(UCase(args(0)), "D") Then
                 removeData = 1
                 sExecuteAgainArg &= "D"
-                routines_installer.LogIt(sLine6)
+                routines_installer.LogIt("Remove data mode selected")
             End If
             If InStr(UCase(args(0)), "A") Then
                 removeWave = 1
                 sExecuteAgainArg &= "A"
-                routines_installer.LogIt(sLine7)
+                routines_installer.LogIt("Remove wave mode selected")
             End If
 
             If InStr(UCase(args(0)), "R") Then
                 removeApp = 1
                 sExecuteAgainArg &= "R"
-                routines_installer.LogIt(sLine5)
+                routines_installer.LogIt("Remove infra_clean utility mode selected")
             End If
             If Not sExecuteAgainArg = "" Then
                 sExecuteAgainArg = " " & sExecuteAgainArg
             End If
         Else
-            routines_installer.LogIt(sLine3)
+            routines_installer.LogIt("No argumemnt on command line")
         End If
         Dim bAlreadyRun As Integer = 0
         Dim bAfterRun As Integer = 0
@@ -133,7 +126,7 @@ Public Class MainApp
             End Try
             routines_installer.LogIt("After reboot operations completed.")
         End If
-        routines_installer.LogIt(sLine4 + vbCrLf + "----------" + vbCrLf)
+        routines_installer.LogIt("End of program" + vbCrLf + "----------" + vbCrLf)
 
     End Sub
 
