@@ -87,7 +87,7 @@ Public Class MainApp
             writer.WriteLine("AppRunStatus=YES")
             writer.Close()
             InfraCleanBeforeReboot()
-            Dim sKeyfile_full As String = Application.ExecutablePath.ToString()
+            Dim sKeyfile_full As String = Application.ExecutablePath
             Dim RunKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\RunOnce", True)
             ' The path is quoted because it may contain spaces.
             RunKey.SetValue("wave_infra_clean_temp_run", """" & sKeyfile_full & """" & sExecuteAgainArg, Microsoft.Win32.RegistryValueKind.String)
@@ -160,7 +160,7 @@ Public Class MainApp
         Dim rootCertKey2 As Microsoft.Win32.RegistryKey
         Dim sKeyfile_full As String
         If Not (removeApp = 0) Then
-            sKeyfile_full = Application.ExecutablePath.ToString()
+            sKeyfile_full = Application.ExecutablePath
             rootCertKey2 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\RunOnce", True)
             ' A running executable cannot delete itself, so its deletion is queued to run at the
             ' next logon.
