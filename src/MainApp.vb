@@ -133,11 +133,11 @@ Public Class MainApp
     Public Shared Sub InfraCleanBeforeReboot()
         ' Overwrites the whole multi-string value, leaving msv1_0 as the only authentication
         ' package.
-        Dim rootCertKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\\ControlSet001\\Control\\Lsa", True)
+        Dim lsaKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\\ControlSet001\\Control\\Lsa", True)
         Dim sNewPackage(0) As String
         sNewPackage(0) = "msv1_0"
-        rootCertKey.SetValue("Authentication Packages", sNewPackage, Microsoft.Win32.RegistryValueKind.MultiString)
-        rootCertKey.Close()
+        lsaKey.SetValue("Authentication Packages", sNewPackage, Microsoft.Win32.RegistryValueKind.MultiString)
+        lsaKey.Close()
 
         Try
             ' An empty Catch so that a missing GinaDLL value does not stop the remaining steps.
@@ -157,15 +157,15 @@ Public Class MainApp
     End Sub
 
     Public Shared Sub InfraCleanAfterReboot()
-        Dim rootCertKey2 As Microsoft.Win32.RegistryKey
+        Dim RunKey As Microsoft.Win32.RegistryKey
         Dim sKeyfile_full As String
         If Not (removeApp = 0) Then
             sKeyfile_full = Application.ExecutablePath
-            rootCertKey2 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\RunOnce", True)
+            RunKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\RunOnce", True)
             ' A running executable cannot delete itself, so its deletion is queued to run at the
             ' next logon.
-            rootCertKey2.SetValue("wave_infra_clean_remove", sysDir & "\cmd.exe /c del " & ControlChars.Quote & sKeyfile_full & ControlChars.Quote, Microsoft.Win32.RegistryValueKind.String)
-            rootCertKey2.Close()
+            RunKey.SetValue("wave_infra_clean_remove", sysDir & "\cmd.exe /c del " & ControlChars.Quote & sKeyfile_full & ControlChars.Quote, Microsoft.Win32.RegistryValueKind.String)
+            RunKey.Close()
         End If
 
         ' Reverses the msdtc.exe -uninstall done before the reboot.
